@@ -548,7 +548,7 @@ Module CTMsgHostChromeModule
                                         If secondsAllowed > 0 Then
                                             allowanceInEffect = True
                                             blockAllowance = True
-                                            If appSettings.n.BlockAllowance = "true" Then
+                                            If appSettings.Settings.BlockAllowance = "true" Then
                                                 strictChangeAllowanceOrSessions = True
                                             End If
                                             extractedBlock.Allowance = (allowance * 60).ToString()
@@ -655,7 +655,7 @@ Module CTMsgHostChromeModule
                                         If minutesAllowed > 0 Then
                                             allowanceInEffect = True
                                             blockAllowance = True
-                                            If appSettings.n.BlockAllowance = "true" Then
+                                            If appSettings.Settings.BlockAllowance = "true" Then
                                                 strictChangeAllowanceOrSessions = True
                                             End If
                                             extractedBlock.PomodoroPeriodState = "break"
@@ -855,7 +855,7 @@ Module CTMsgHostChromeModule
                                         If sessionsLeft > 0 Then
                                             allowanceInEffect = True
                                             blockAllowance = True
-                                            If appSettings.n.BlockAllowance = "true" Then
+                                            If appSettings.Settings.BlockAllowance = "true" Then
                                                 strictChangeAllowanceOrSessions = True
                                             End If
                                             extractedBlock.Allowance = "x"
@@ -920,7 +920,7 @@ Module CTMsgHostChromeModule
                                             If blockAllowanceSeconds > 0 Then
                                                 allowanceInEffect = True
                                                 blockAllowance = True
-                                                If appSettings.n.BlockAllowance = "true" Then
+                                                If appSettings.Settings.BlockAllowance = "true" Then
                                                     strictChangeAllowanceOrSessions = True
                                                 End If
                                                 extractedBlock.Allowance = (blockAllowanceMinutes * 60).ToString()
@@ -971,10 +971,10 @@ Module CTMsgHostChromeModule
                                     ElseIf Block.Value.Lock = "spassword" Then
                                         ' Strict password mode, or "newwebs" in its list, replaces
                                         ' the global password with "no-block-changes".
-                                        If appSettings.n.PasswordStrict = "true" OrElse Tools.Split(appSettings.n.PasswordStrict, ",").Contains("newwebs") Then
+                                        If appSettings.Settings.PasswordStrict = "true" OrElse Tools.Split(appSettings.Settings.PasswordStrict, ",").Contains("newwebs") Then
                                             extractedBlock.Lock = "no-block-changes"
                                         Else
-                                            extractedBlock.Password = "SHA256-" + EncryptString(appSettings.n.Password)
+                                            extractedBlock.Password = "SHA256-" + EncryptString(appSettings.Settings.Password)
                                         End If
                                     ElseIf Block.Value.Lock = "randomText" Then
                                         extractedBlock.RandomTextLength = Block.Value.RandomTextLength
@@ -1009,26 +1009,26 @@ Module CTMsgHostChromeModule
             ' such as "true", "false" or "free".
             browserString = "{""version"": ""5"", ""blockListInfo"": " + JsonConvert.SerializeObject(BLI) + _
                 ", ""paused"": """ & appSettings.Additional.Paused &
-                """, ""statsEnabled"": """ & appSettings.n.StatsEnabled &
-                """, ""statsEnabledIncognito"": """ & appSettings.n.StatsEnabledIncognito &
-                """, ""statsStrict"": """ & appSettings.n.StatsStrict &
-                """, ""blockEmbedded"": """ & appSettings.n.BlockEmbedded &
-                """, ""blockCharity"": """ & appSettings.n.BlockCharity &
-                """, ""blockInactive"": """ & appSettings.n.BlockInactive &
-                """, ""forceAllowFile"": """ & appSettings.n.ForceAllowFile &
+                """, ""statsEnabled"": """ & appSettings.Settings.StatsEnabled &
+                """, ""statsEnabledIncognito"": """ & appSettings.Settings.StatsEnabledIncognito &
+                """, ""statsStrict"": """ & appSettings.Settings.StatsStrict &
+                """, ""blockEmbedded"": """ & appSettings.Settings.BlockEmbedded &
+                """, ""blockCharity"": """ & appSettings.Settings.BlockCharity &
+                """, ""blockInactive"": """ & appSettings.Settings.BlockInactive &
+                """, ""forceAllowFile"": """ & appSettings.Settings.ForceAllowFile &
                 """, ""isPro"": """ & appSettings.Additional.ProStatus &
                 """, ""ignoreIncognito"": """ & ignoreIncognito & """}"
 
         Catch ex As Exception
             ' On failure the flags are still sent, but with an empty block set.
             browserString = "{""version"": ""5"", ""blockListInfo"": {""blocks"":{}}, ""paused"": """ & appSettings.Additional.Paused &
-                                      """, ""statsEnabled"": """ & appSettings.n.StatsEnabled &
-                                      """, ""statsEnabledIncognito"": """ & appSettings.n.StatsEnabledIncognito &
-                                      """, ""statsStrict"": """ & appSettings.n.StatsStrict &
-                                      """, ""blockEmbedded"": """ & appSettings.n.BlockEmbedded &
-                                      """, ""blockCharity"": """ & appSettings.n.BlockCharity &
-                                      """, ""blockInactive"": """ & appSettings.n.BlockInactive &
-                                      """, ""forceAllowFile"": """ & appSettings.n.ForceAllowFile &
+                                      """, ""statsEnabled"": """ & appSettings.Settings.StatsEnabled &
+                                      """, ""statsEnabledIncognito"": """ & appSettings.Settings.StatsEnabledIncognito &
+                                      """, ""statsStrict"": """ & appSettings.Settings.StatsStrict &
+                                      """, ""blockEmbedded"": """ & appSettings.Settings.BlockEmbedded &
+                                      """, ""blockCharity"": """ & appSettings.Settings.BlockCharity &
+                                      """, ""blockInactive"": """ & appSettings.Settings.BlockInactive &
+                                      """, ""forceAllowFile"": """ & appSettings.Settings.ForceAllowFile &
                                       """, ""isPro"": """ & appSettings.Additional.ProStatus &
                                       """, ""ignoreIncognito"": """ & ignoreIncognito & """}"
         End Try
@@ -1174,7 +1174,7 @@ Module CTMsgHostChromeModule
                 ' Strict counts are summed without a cap and have exceptions subtracted, so they
                 ' may dip below 0. They are then merged, and the combined bucket is clamped to 0
                 ' to 60.
-                If appSettings.n.StatsStrict = "true" Then
+                If appSettings.Settings.StatsStrict = "true" Then
                     For Each site As String In appSettings.Blocks(blockId).Web.Distinct
                         Dim siteClause As String = site.Replace("%", "\%").Replace("*", "%").Replace("'", "''")
 
