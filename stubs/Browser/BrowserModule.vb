@@ -8,7 +8,7 @@ Module BrowserModule
         Dim host As New Process()
         host.StartInfo = New ProcessStartInfo(Path.GetFullPath(args(0))) With {.UseShellExecute = False, .RedirectStandardInput = True, .RedirectStandardOutput = True}
         host.Start()
-        Dim printer As New Threading.Thread(Sub() PrintMessages(host.StandardOutput.BaseStream))
+        Dim printer As New Threading.Thread(Sub() PrintMessages(New BinaryReader(host.StandardOutput.BaseStream)))
         printer.Start()
 
         Dim toHost As Stream = host.StandardInput.BaseStream
@@ -29,23 +29,13 @@ Module BrowserModule
     ''' <summary>
     ''' Prints each framed message from the host until its output ends.
     ''' </summary>
-    Private Sub PrintMessages(fromHost As Stream)
-        Dim length As Byte() = New Byte(3) {}
-        Do While ReadFully(fromHost, length)
-            Dim data As Byte() = New Byte(BitConverter.ToInt32(length, 0) - 1) {}
-            If Not ReadFully(fromHost, data) Then Exit Do
-            Console.WriteLine(Text.Encoding.UTF8.GetString(data))
-        Loop
+    Private Sub PrintMessages(fromHost As BinaryReader)
+        Try
+            Do
+                Console.WriteLine(Text.Encoding.UTF8.GetString(fromHost.ReadBytes(fromHost.ReadInt32())))
+            Loop
+        Catch ex As EndOfStreamException
+        End Try
     End Sub
-
-    Private Function ReadFully(fromHost As Stream, buffer As Byte()) As Boolean
-        Dim done As Integer = 0
-        Do While done < buffer.Length
-            Dim count As Integer = fromHost.Read(buffer, done, buffer.Length - done)
-            If count = 0 Then Return False
-            done += count
-        Loop
-        Return True
-    End Function
 
 End Module
