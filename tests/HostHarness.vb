@@ -12,11 +12,11 @@ Module HostHarness
 
     ''' <summary>
     ''' Makes the three databases anew from the schema and removes the logs. It first waits while
-    ''' the day is under five minutes old or the minute nearly over, so that inputs set relative
+    ''' the day is under ten minutes old or the minute nearly over, so that inputs set relative
     ''' to now land in the window that the host counts.
     ''' </summary>
     Public Sub FreshDatabases(Optional lastSecond As Integer = 54)
-        Do While Now.TimeOfDay.TotalMinutes < 5 OrElse Now.Second > lastSecond
+        Do While Now.TimeOfDay.TotalMinutes < 10 OrElse Now.Second > lastSecond
             Thread.Sleep(500)
         Loop
         For Each name As String In {"data-app", "data-browser", "data-helper"}
