@@ -86,6 +86,10 @@ Module HostHarness
         Return True
     End Function
 
+    Public Function Strings(token As JToken) As String()
+        Return token.ToObject(Of String())()
+    End Function
+
     Public Function BlockerLines() As String()
         Return If(File.Exists(BlockerLog), File.ReadAllLines(BlockerLog), New String() {})
     End Function

@@ -2,23 +2,10 @@
 ''' The block list that the host sends at start, from the settings in data-app.db.
 ''' </summary>
 Public Class StartUpTests
-    Private Shared Function Strings(token As JToken) As String()
-        Return token.ToObject(Of String())()
-    End Function
-
     <Fact>
-    Public Sub SendsTheSitesOfAnEnabledContinuousBlockFirst()
+    Public Sub SendsTheSitesListsAndFlagsOfAnEnabledContinuousBlockFirst()
         FreshDatabases()
-        SaveSettings("{blocks:{Work:" & Block("'example.com','news.org'") & "}}")
-        Using host As New Host()
-            Assert.Equal({"example.com", "news.org"}, Strings(host.Entry("Work")("blockList")))
-        End Using
-    End Sub
-
-    <Fact>
-    Public Sub SendsTheFlagsAndEachListOfABlock()
-        FreshDatabases()
-        SaveSettings("{blocks:{Work:" & Block("'example.com'", ",exceptions:['example.com/docs'],apps:['title:Chat','file:/opt/game']") & "}," &
+        SaveSettings("{blocks:{Work:" & Block("'example.com','news.org'", ",exceptions:['example.com/docs'],apps:['title:Chat','file:/opt/game']") & "}," &
                      "settings:{statsEnabled:'se',statsEnabledIncognito:'sei',statsStrict:'ss',blockEmbedded:'be',blockCharity:'bc',blockInactive:'bi',forceAllowFile:'faf'}," &
                      "additional:{paused:'p',proStatus:'free'}}")
         Using host As New Host()
@@ -28,7 +15,7 @@ Public Class StartUpTests
                 Assert.Equal(flag(1), CStr(message(flag(0))))
             Next
             Dim work As JToken = message("blockListInfo")("blocks")("Work")
-            Assert.Equal({"example.com"}, Strings(work("blockList")))
+            Assert.Equal({"example.com", "news.org"}, Strings(work("blockList")))
             Assert.Equal({"example.com/docs"}, Strings(work("exceptionList")))
             Assert.Equal({"Chat"}, Strings(work("titleList")))
             Assert.Empty(work("allowanceUrlList"))
@@ -127,12 +114,14 @@ Public Class StartUpTests
 
     <Fact>
     Public Sub SendsANewListWhenTheSettingsChange()
-        FreshDatabases()
+        FreshDatabases(45)
         SaveSettings("{blocks:{Work:" & Block("'a.com'") & "}}")
         Using host As New Host()
+            ' The list sent at start, then the one that the timer's first tick sends.
+            host.NextMessage()
             host.NextMessage()
             SaveSettings("{blocks:{Later:" & Block("'b.com'") & "}}")
-            Assert.True(WaitFor(Function() host.NextMessage(5)("blockListInfo")("blocks")("Later") IsNot Nothing))
+            Assert.NotNull(host.NextMessage(5)("blockListInfo")("blocks")("Later"))
         End Using
     End Sub
 End Class

@@ -2,10 +2,6 @@
 ''' Allowances and breaks, from usage rows written before the host starts.
 ''' </summary>
 Public Class UsageTests
-    Private Shared Function Strings(token As JToken) As String()
-        Return token.ToObject(Of String())()
-    End Function
-
     ''' <summary>
     ''' A time, such as the end of an unlock, in the "year,month,day,hour,minute,second" form.
     ''' </summary>
