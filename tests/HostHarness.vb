@@ -129,10 +129,17 @@ Public Class Host
     End Function
 
     ''' <summary>
-    ''' The first message's entry for a block.
+    ''' The next message's entries, one a block.
+    ''' </summary>
+    Public Function Blocks() As JToken
+        Return NextMessage()("blockListInfo")("blocks")
+    End Function
+
+    ''' <summary>
+    ''' The next message's entry for a block.
     ''' </summary>
     Public Function Entry(name As String) As JObject
-        Return NextMessage()("blockListInfo")("blocks")(name)
+        Return Blocks()(name)
     End Function
 
     ''' <summary>

@@ -42,7 +42,7 @@ Public Class StartUpTests
                      ",AllButMe:" & Block("'a.com'", ",users:'allcustom',customUsers:['" & User & "']") &
                      ",AllButOthers:" & Block("'a.com'", ",users:'allcustom',customUsers:['someone']") & "}}")
         Using host As New Host()
-            Dim blocks As JToken = host.NextMessage()("blockListInfo")("blocks")
+            Dim blocks As JToken = host.Blocks()
             For Each name As String In {"Off", "Others", "AllButMe"}
                 Assert.Empty(blocks(name)("blockList"))
             Next
@@ -57,7 +57,7 @@ Public Class StartUpTests
         FreshDatabases()
         SaveSettings("{blocks:{'Frozen Turkey':" & Block("'a.com'") & ",'Frozen Turkey,2':" & Block("'a.com'") & ",'Frozen Turkey 3':" & Block("'a.com'") & "}}")
         Using host As New Host()
-            Assert.Equal({"Frozen Turkey 3"}, host.NextMessage()("blockListInfo")("blocks").Select(Function(entry) CType(entry, JProperty).Name))
+            Assert.Equal({"Frozen Turkey 3"}, host.Blocks().Select(Function(entry) CType(entry, JProperty).Name))
         End Using
     End Sub
 
@@ -70,7 +70,7 @@ Public Class StartUpTests
                      ",Tomorrow:" & Block("'a.com'", slot((today + 1) Mod 7 & ",0,0", (today + 1) Mod 7 & ",0,0")) &
                      ",Ended:" & Block("'a.com'", slot(today & ",0,0", today & ",0,5")) & "}}")
         Using host As New Host()
-            Dim blocks As JToken = host.NextMessage()("blockListInfo")("blocks")
+            Dim blocks As JToken = host.Blocks()
             Assert.Equal({"a.com"}, Strings(blocks("AllDay")("blockList")))
             Assert.Empty(blocks("Tomorrow")("blockList"))
             Assert.Empty(blocks("Ended")("blockList"))
@@ -96,7 +96,7 @@ Public Class StartUpTests
                                ",Text:" & Block("'a.com'", ",lock:'randomText',randomTextLength:'30'") & "}"
         SaveSettings("{blocks:" & blocks & ",settings:{password:'global'}}")
         Using host As New Host()
-            Dim message As JToken = host.NextMessage()("blockListInfo")("blocks")
+            Dim message As JToken = host.Blocks()
             Assert.Equal("SHA256-2bb80d537b1da3e38bd30361aa855686bde0eacd7162fef6a25fe97bf527a25b", CStr(message("Own")("password")))
             Assert.Equal("SHA256-8001c27439650c5c5a6b4ed94163b5ddeb4476362c71380e613fa20dfffcef50", CStr(message("Global")("password")))
             Assert.Equal("spassword", CStr(message("Global")("lock")))

@@ -55,7 +55,7 @@ Public Class UsageTests
         SaveSettings("{blocks:{Used:" & Block("'a.com'", ",break:'1'") & ",Left:" & Block("'b.com'", ",break:'30',lock:'password',password:'x'") & "},settings:{blockAllowance:'true'}}")
         Usage("data-browser", "stats", -1, "a.com", 60)
         Using host As New Host()
-            Dim blocks As JToken = host.NextMessage()("blockListInfo")("blocks")
+            Dim blocks As JToken = host.Blocks()
             Assert.Equal({"a.com"}, Strings(blocks("Used")("blockList")))
             Assert.Equal("0", CStr(blocks("Used")("allowanceRemaining")))
             Assert.Equal("", CStr(blocks("Used")("lock")))
@@ -74,7 +74,7 @@ Public Class UsageTests
         Usage("data-browser", "stats", -45, "a.com", 40)
         Usage("data-browser", "stats", -90, "a.com", 40)
         Using host As New Host()
-            Dim blocks As JToken = host.NextMessage()("blockListInfo")("blocks")
+            Dim blocks As JToken = host.Blocks()
             Assert.Equal("180", CStr(blocks("Rolling")("allowance")))
             Assert.Equal("100", CStr(blocks("Rolling")("allowanceRemaining")))
             Assert.Equal("140", CStr(blocks("Daily")("allowanceRemaining")))
@@ -87,7 +87,7 @@ Public Class UsageTests
         SaveSettings("{blocks:{Working:" & Block("'a.com'", ",break:'2,3',pomodoroTime:'" & Stamp(Now.AddMinutes(-1)) & "'") &
                      ",Resting:" & Block("'a.com'", ",break:'2,3',pomodoroTime:'" & Stamp(Now.AddMinutes(-3)) & "'") & "}}")
         Using host As New Host()
-            Dim blocks As JToken = host.NextMessage()("blockListInfo")("blocks")
+            Dim blocks As JToken = host.Blocks()
             Assert.Equal({"work", "1"}, {CStr(blocks("Working")("pomodoroPeriodState")), CStr(blocks("Working")("pomodoroPeriodRemaining"))})
             Assert.Equal({"a.com"}, Strings(blocks("Working")("blockList")))
             Assert.Equal({"break", "2"}, {CStr(blocks("Resting")("pomodoroPeriodState")), CStr(blocks("Resting")("pomodoroPeriodRemaining"))})
@@ -120,7 +120,7 @@ Public Class UsageTests
         SaveSettings("{blocks:{Text:" & Block("'a.com'", ",break:'" & text & "',lock:'password',password:'x'") &
                      ",Delay:" & Block("'a.com'", ",break:'" & delay & "'") & ",Later:" & Block("'a.com'", ",break:'" & later & "'") & "}}")
         Using host As New Host()
-            Dim blocks As JToken = host.NextMessage()("blockListInfo")("blocks")
+            Dim blocks As JToken = host.Blocks()
             For Each unlock As String() In {({"Text", text, "7"}), ({"Delay", delay, "10"})}
                 Dim entry As JToken = blocks(unlock(0))
                 Assert.Equal(unlock(1), CStr(entry("lock")))
