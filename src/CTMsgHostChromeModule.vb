@@ -21,6 +21,11 @@ Module CTMsgHostChromeModule
     Private statsTitleStrict As New Dictionary(Of String, Integer)
     Private blocked As New Dictionary(Of String, List(Of String))
     ''' <summary>
+    ''' Held by the read loop while it adds to the dictionaries above, and by WriteStatsToDatabase
+    ''' while it copies and clears them on the timer thread.
+    ''' </summary>
+    Private statsLock As New Object
+    ''' <summary>
     ''' Seconds of the minute at which a timed unlock begins or ends. UpdateBrowserString rebuilds
     ''' the list whenever the clock reaches one of them.
     ''' </summary>
@@ -70,53 +75,63 @@ Module CTMsgHostChromeModule
                         ' not UTC; it lines up with the other date columns because they are built
                         ' the same way.
                         Dim time As String = (New DateTime(Now.Year, Now.Month, Now.Day, Now.Hour, Now.Minute, Now.Second, 0) - New DateTime(1970, 1, 1)).TotalSeconds.ToString("F0")
-                        If blocked.ContainsKey(domain) Then
-                            blocked(domain).Add(time)
-                        Else
-                            blocked.Add(domain, New List(Of String)(New String() {time}))
-                        End If
+                        SyncLock statsLock
+                            If blocked.ContainsKey(domain) Then
+                                blocked(domain).Add(time)
+                            Else
+                                blocked.Add(domain, New List(Of String)(New String() {time}))
+                            End If
+                        End SyncLock
 
                     ElseIf extracted.StartsWith("stats@") Then
                         Dim domain As String = Tools.Split(extracted, "@")(1).ToLowerInvariant()
 
-                        If stats.ContainsKey(domain) Then
-                            ' Each stats message adds 2 seconds. The total is written by
-                            ' WriteStatsToDatabase when the minute changes.
-                            stats(domain) += 2
-                        Else
-                            stats.Add(domain, 2)
-                        End If
+                        SyncLock statsLock
+                            If stats.ContainsKey(domain) Then
+                                ' Each stats message adds 2 seconds. The total is written by
+                                ' WriteStatsToDatabase when the minute changes.
+                                stats(domain) += 2
+                            Else
+                                stats.Add(domain, 2)
+                            End If
+                        End SyncLock
 
                     ElseIf extracted.StartsWith("strictStats@") Then
                         Dim domain As String = Tools.Split(extracted, "@")(1).ToLowerInvariant()
 
-                        If statsStrict.ContainsKey(domain) Then
-                            ' Strict counts are kept apart from plain ones and only merged into
-                            ' usage by GetSecondsSpentOn when StatsStrict is "true".
-                            statsStrict(domain) += 2
-                        Else
-                            statsStrict.Add(domain, 2)
-                        End If
+                        SyncLock statsLock
+                            If statsStrict.ContainsKey(domain) Then
+                                ' Strict counts are kept apart from plain ones and only merged into
+                                ' usage by GetSecondsSpentOn when StatsStrict is "true".
+                                statsStrict(domain) += 2
+                            Else
+                                statsStrict.Add(domain, 2)
+                            End If
+                        End SyncLock
 
                     ElseIf extracted.StartsWith("titleStats@") Then
                         ' Titles are lowercased here, and title rules are lowercased before
                         ' comparison in GetSecondsSpentOn.
                         Dim title As String = Tools.Split(extracted, "@")(1).ToLowerInvariant()
 
-                        If statsTitle.ContainsKey(title) Then
-                            statsTitle(title) += 2
-                        Else
-                            statsTitle.Add(title, 2)
-                        End If
+                        SyncLock statsLock
+                            If statsTitle.ContainsKey(title) Then
+                                statsTitle(title) += 2
+                            Else
+                                statsTitle.Add(title, 2)
+                            End If
+                        End SyncLock
 
                     ElseIf extracted.StartsWith("titleStrictStats@") Then
                         Dim title As String = Tools.Split(extracted, "@")(1).ToLowerInvariant()
 
-                        If statsTitleStrict.ContainsKey(title) Then
-                            statsTitleStrict(title) += 2
-                        Else
-                            statsTitleStrict.Add(title, 2)
-                        End If
+                        SyncLock statsLock
+                            If statsTitleStrict.ContainsKey(title) Then
+                                statsTitleStrict(title) += 2
+                            Else
+                                statsTitleStrict.Add(title, 2)
+                            End If
+                        End SyncLock
 
                     ElseIf extracted.StartsWith("open-blocker") Then
                         System.Diagnostics.Process.Start(System.AppDomain.CurrentDomain.BaseDirectory & "Cold Turkey Blocker.exe")
@@ -1454,19 +1469,24 @@ Module CTMsgHostChromeModule
         Try
             If appSettings IsNot Nothing Then
                 ' The read loop keeps adding to these dictionaries while this runs on the timer
-                ' thread. The writes below use the copies, and counts added after the clear go
-                ' into the next flush.
-                Dim blockedTemp = New Dictionary(Of String, List(Of String))(blocked)
-                Dim statsTemp = New Dictionary(Of String, Integer)(stats)
-                Dim statsTitleTemp = New Dictionary(Of String, Integer)(statsTitle)
-                Dim statsStrictTemp = New Dictionary(Of String, Integer)(statsStrict)
-                Dim statsTitleStrictTemp = New Dictionary(Of String, Integer)(statsTitleStrict)
+                ' thread. Both hold statsLock, so the copy and the clear happen with no count in
+                ' between; the writes below use the copies, and later counts go into the next
+                ' flush.
+                Dim blockedTemp As Dictionary(Of String, List(Of String))
+                Dim statsTemp, statsTitleTemp, statsStrictTemp, statsTitleStrictTemp As Dictionary(Of String, Integer)
+                SyncLock statsLock
+                    blockedTemp = New Dictionary(Of String, List(Of String))(blocked)
+                    statsTemp = New Dictionary(Of String, Integer)(stats)
+                    statsTitleTemp = New Dictionary(Of String, Integer)(statsTitle)
+                    statsStrictTemp = New Dictionary(Of String, Integer)(statsStrict)
+                    statsTitleStrictTemp = New Dictionary(Of String, Integer)(statsTitleStrict)
 
-                blocked.Clear()
-                stats.Clear()
-                statsTitle.Clear()
-                statsStrict.Clear()
-                statsTitleStrict.Clear()
+                    blocked.Clear()
+                    stats.Clear()
+                    statsTitle.Clear()
+                    statsStrict.Clear()
+                    statsTitleStrict.Clear()
+                End SyncLock
 
                 ' Marks the start of the minute that just ended, in local epoch seconds: a flush
                 ' at 10:05:xx dates its rows 10:04:00. All counts since the last flush get that
