@@ -1070,7 +1070,7 @@ Module CTMsgHostChromeModule
     ''' Seconds of use charged to a block in [startTime, endTime), gathered in minute buckets keyed
     ''' by the minute's epoch seconds. Each bucket is capped at 60, so several matching sites or
     ''' apps in the same minute cost one minute at most: 40 s on one site and 30 s on another count
-    ''' as 60. Any error returns 0, which callers treat as nothing used.
+    ''' as 60. Any error is logged and returns 0, which callers treat as nothing used.
     ''' </summary>
     Private Function GetSecondsSpentOn(blockId As String, startTime As DateTime, endTime As DateTime) As Integer
         GetSecondsSpentOn = 0
@@ -1269,6 +1269,7 @@ Module CTMsgHostChromeModule
                 GetSecondsSpentOn = Math.Round(secondsTemp.Sum(Function(entry) entry.Value))
             End If
         Catch ex As Exception
+            WriteError(ex)
         End Try
     End Function
 
@@ -1442,6 +1443,7 @@ Module CTMsgHostChromeModule
 
             GetSessionsFor = secondsBlocked
         Catch ex As Exception
+            WriteError(ex)
         End Try
     End Function
 
