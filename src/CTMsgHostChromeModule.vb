@@ -1495,7 +1495,7 @@ Module CTMsgHostChromeModule
                 ' minute.
                 Dim timeStringRaw As Double = (New DateTime(Now.Year, Now.Month, Now.Day, Now.Hour, Now.Minute, 0) - New DateTime(1970, 1, 1)).TotalSeconds - 60
                 Dim timeString As String = timeStringRaw.ToString("F0")
-                Dim userName As String = Environment.UserName.Replace("'", "")
+                Dim userName As String = Environment.UserName
 
                 For Each entry As KeyValuePair(Of String, List(Of String)) In blockedTemp
                     For Each d As String In entry.Value
