@@ -1585,7 +1585,8 @@ Module CTMsgHostChromeModule
     ''' <summary>
     ''' Reads one native messaging request: a 4-byte length in machine byte order, then the message.
     ''' Returns "" when standard input gives no bytes, the text on success, and "error" on failure,
-    ''' on a length of 2048 or more, or on an empty body. Main skips "error".
+    ''' on a length of 2048 or more (whose body is read and dropped), or on an empty body. Main
+    ''' skips "error".
     ''' </summary>
     Private Function Read() As String
         Try
@@ -1596,15 +1597,18 @@ Module CTMsgHostChromeModule
             Dim bytesRead As Integer = stdin.Read(bytes, 0, 4)
             If bytesRead > 0 Then
                 length = BitConverter.ToInt32(bytes, 0)
+                ' The body's bytes are read from the stream itself, and no further, so the next
+                ' read starts at the next message's length.
+                Dim messageBytes As Byte() = New Byte(length - 1) {}
+                Dim total As Integer = 0
+                Do While total < length AndAlso InlineAssignHelper(bytesRead, stdin.Read(messageBytes, total, length - total)) > 0
+                    total += bytesRead
+                Loop
                 ' Ensure our string is within a tolerable range.
                 If length < 2048 Then
-                    Dim messageChars As Char() = New Char(length - 1) {}
-
-                    Using sr As New StreamReader(stdin)
-                        If sr.Read(messageChars, 0, messageChars.Length) > 0 Then
-                            Return New String(messageChars)
-                        End If
-                    End Using
+                    If total > 0 Then
+                        Return System.Text.Encoding.UTF8.GetString(messageBytes, 0, total)
+                    End If
                 End If
             Else
                 Return ""

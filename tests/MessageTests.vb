@@ -35,6 +35,11 @@ Public Class MessageTests
                 Assert.True(WaitFor(Function() BlockerLines().Length > count), "the blocker was not started for " & command(0))
                 Assert.Equal(command(1), BlockerLines()(count))
             Next
+            ' Two messages in one write: the second one is read as well.
+            Dim lines As Integer = BlockerLines().Length
+            Dim second As Byte() = Encoding.UTF8.GetBytes("""pause""")
+            host.SendBytes(14, Encoding.UTF8.GetBytes("""open-blocker""").Concat(BitConverter.GetBytes(second.Length)).Concat(second).ToArray())
+            Assert.True(WaitFor(Function() BlockerLines().Length = lines + 2), "a message sent with another was lost")
         End Using
     End Sub
 
