@@ -25,6 +25,9 @@ Module StartModule
         'カレントのアセンブリに参照されているアセンブリから探す
         Dim execAsm As System.Reflection.Assembly =
             System.Reflection.Assembly.GetExecutingAssembly()
+        ' Stays Nothing for an assembly that the exe does not reference, so the runtime goes on
+        ' with its own search.
+        Dim resolvedAsm As System.Reflection.Assembly = Nothing
         For Each asmName As System.Reflection.AssemblyName In execAsm.GetReferencedAssemblies()
             ' Matches on the simple name only, ignoring version and culture. For example,
             ' "Newtonsoft.Json, Version=…" compares as "Newtonsoft.Json".
@@ -38,12 +41,12 @@ Module StartModule
 
                 ' For example, on 64-bit Windows this loads x64\Newtonsoft.Json.dll under the
                 ' application folder.
-                execAsm = System.Reflection.Assembly.LoadFrom(AppDomain.CurrentDomain.BaseDirectory + "\" + SysType + "\" +
-                                                              args.Name.Substring(0, args.Name.IndexOf(",")) + ".dll")
+                resolvedAsm = System.Reflection.Assembly.LoadFrom(AppDomain.CurrentDomain.BaseDirectory + "\" + SysType + "\" +
+                                                                  args.Name.Substring(0, args.Name.IndexOf(",")) + ".dll")
             End If
         Next asmName
 
-        Return execAsm
+        Return resolvedAsm
 
     End Function
 

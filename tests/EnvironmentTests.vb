@@ -64,4 +64,10 @@ Public Class EnvironmentTests
             Directory.Delete(copy, True)
         End Try
     End Sub
+
+    <Fact>
+    Public Sub ResolvesNoAssemblyThatTheExeDoesNotReference()
+        Dim resolver As Reflection.MethodInfo = Reflection.Assembly.LoadFrom(BuildFolder & "CTMsgHostEdge.exe").GetType("CTMsgHostEdge.StartModule").GetMethod("MyResolveEventHandler", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static)
+        Assert.Null(resolver.Invoke(Nothing, {Nothing, New ResolveEventArgs("CTMsgHostEdge.resources, Version=1.0.0.0, Culture=de, PublicKeyToken=null")}))
+    End Sub
 End Class
