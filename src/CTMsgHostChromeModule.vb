@@ -1288,7 +1288,7 @@ Module CTMsgHostChromeModule
             Dim startTimeString As String = (startTime - New DateTime(1970, 1, 1)).TotalSeconds.ToString("F0")
             Dim endTimeString As String = (endTime - New DateTime(1970, 1, 1)).TotalSeconds.ToString("F0")
             ' Whether the last run is still open is judged against now, not against endTime.
-            Dim extendedEndString As Double = Convert.ToDouble((Now - New DateTime(1970, 1, 1)).TotalSeconds.ToString("F0"))
+            Dim nowSeconds As Double = Convert.ToDouble((Now - New DateTime(1970, 1, 1)).TotalSeconds.ToString("F0"))
             Dim userName As String = Environment.UserName.Replace("'", "''")
             Dim usersClauseA As String = ""
             If appSettings.Blocks(blockId).Users <> "all" Then
@@ -1390,9 +1390,9 @@ Module CTMsgHostChromeModule
             End If
 
             'finding start and end of change-in-state for each minute (key-value sets must be SORTED on key and sent in sequence)
-            Dim secondsBlocked As Integer = 0
-            Dim scheduleBound As Boolean = False
-            Dim secondsContinuouslyBlocked As Integer = 0
+            Dim sessionCount As Integer = 0
+            Dim inSession As Boolean = False
+            Dim sessionMinutes As Integer = 0
             Dim sortedBucket As List(Of KeyValuePair(Of Double, Double)) = bucket.OrderBy(Function(x) x.Key).ToList
 
             For index As Integer = 0 To sortedBucket.Count - 1
@@ -1400,48 +1400,47 @@ Module CTMsgHostChromeModule
 
                 'determine whether this minute was blocked
                 If sortedBucket(index).Value > 0 Then
-                    If Not scheduleBound Then
-                        scheduleBound = True
-                        ' secondsBlocked counts sessions, not seconds. It goes up once for each
-                        ' new run.
-                        secondsBlocked += 1
-                        secondsContinuouslyBlocked = 1
+                    If Not inSession Then
+                        inSession = True
+                        ' One more session for each new run.
+                        sessionCount += 1
+                        sessionMinutes = 1
                     Else
-                        secondsContinuouslyBlocked += 1
+                        sessionMinutes += 1
                     End If
 
                     ' Example with a maximum of 2: three consecutive used minutes count as two
                     ' sessions, the first two minutes and then the third.
-                    If maxSessionDurationInMinutes > 0 AndAlso secondsContinuouslyBlocked >= maxSessionDurationInMinutes Then
-                        scheduleBound = False
+                    If maxSessionDurationInMinutes > 0 AndAlso sessionMinutes >= maxSessionDurationInMinutes Then
+                        inSession = False
                     End If
                 Else
                     'minute was not blocked
-                    scheduleBound = False
+                    inSession = False
                 End If
 
                 If index < sortedBucket.Count - 1 Then 'not the last entry
                     Dim nextKey As Double = sortedBucket(index + 1).Key
                     If nextKey - currKey > 60 Then
-                        scheduleBound = False
+                        inSession = False
                     End If
-                ElseIf extendedEndString - currKey > 90.0 Then 'last entry
-                    scheduleBound = False
+                ElseIf nowSeconds - currKey > 90.0 Then 'last entry
+                    inSession = False
                 End If
 
-                If Not scheduleBound Then
-                    secondsContinuouslyBlocked = 0
+                If Not inSession Then
+                    sessionMinutes = 0
                 End If
             Next
 
             ' A run still open at the end is not counted. Example: used minutes t, t+60, t+120 and
             ' t+600, with now at t+630, make two runs, and the open second run is taken off,
             ' giving 1.
-            If scheduleBound AndAlso secondsBlocked > 0 Then
-                secondsBlocked -= 1
+            If inSession AndAlso sessionCount > 0 Then
+                sessionCount -= 1
             End If
 
-            GetSessionsFor = secondsBlocked
+            GetSessionsFor = sessionCount
         Catch ex As Exception
             WriteError(ex)
         End Try
