@@ -474,9 +474,9 @@ Module CTMsgHostChromeModule
                                         Dim allowanceMinute As String = paramsList(5)
 
                                         Dim allowance As Integer = 0
-                                        Dim allowanceType As Integer = 0
+                                        Dim allowanceResetAfterInt As Integer = 0
                                         Integer.TryParse(allowanceAmount, allowance)
-                                        Integer.TryParse(allowanceResetAfter, allowanceType)
+                                        Integer.TryParse(allowanceResetAfter, allowanceResetAfterInt)
 
                                         ' The amount is in minutes unless the unit is "h": "2,h"
                                         ' gives 120 minutes, which is 7,200 seconds.
@@ -484,12 +484,12 @@ Module CTMsgHostChromeModule
                                             allowance = (allowance * 60)
                                         End If
 
-                                        If allowanceType > 0 Then 'minutes, hours
+                                        If allowanceResetAfterInt > 0 Then 'minutes, hours
                                             stopCounting = Now
                                             ' Rolling window example: a reset of 60 at 15:20
                                             ' counts from 14:20, but never before the slot start,
                                             ' or before StartTime for continuous blocks.
-                                            startCounting = stopCounting.AddMinutes(-allowanceType)
+                                            startCounting = stopCounting.AddMinutes(-allowanceResetAfterInt)
                                             If DateTime.Compare(startTimeToday, Nothing) <> 0 Then
                                                 If startCounting < startTimeToday Then
                                                     startCounting = startTimeToday
@@ -499,12 +499,12 @@ Module CTMsgHostChromeModule
                                             End If
                                             stopCounting = Now
                                         ElseIf allowanceResetAfter = "day" Then
-                                            Dim allowanceHour2 As Integer = 0
-                                            Dim allowanceMinute2 As Integer = 0
-                                            Integer.TryParse(allowanceHour, allowanceHour2)
-                                            Integer.TryParse(allowanceMinute, allowanceMinute2)
+                                            Dim allowanceHourInt As Integer = 0
+                                            Dim allowanceMinuteInt As Integer = 0
+                                            Integer.TryParse(allowanceHour, allowanceHourInt)
+                                            Integer.TryParse(allowanceMinute, allowanceMinuteInt)
 
-                                            startCounting = New DateTime(Now.Year, Now.Month, Now.Day, allowanceHour2, allowanceMinute2, 0)
+                                            startCounting = New DateTime(Now.Year, Now.Month, Now.Day, allowanceHourInt, allowanceMinuteInt, 0)
                                             ' If today's daily reset is still ahead, the window
                                             ' began at that time yesterday. A reset of 04:00 at
                                             ' 02:30 counts from 04:00 the previous day.
@@ -516,27 +516,27 @@ Module CTMsgHostChromeModule
                                             End If
                                             stopCounting = Now
                                         ElseIf allowanceResetAfter = "week" Then
-                                            Dim allowanceHourWeekday As Integer = 0
-                                            Dim allowanceHourHour As Integer = 0
-                                            Dim allowanceHourMinute As Integer = 0
-                                            Integer.TryParse(allowanceDay, allowanceHourWeekday)
-                                            Integer.TryParse(allowanceHour, allowanceHourHour)
-                                            Integer.TryParse(allowanceMinute, allowanceHourMinute)
+                                            Dim allowanceDayInt As Integer = 0
+                                            Dim allowanceHourInt As Integer = 0
+                                            Dim allowanceMinuteInt As Integer = 0
+                                            Integer.TryParse(allowanceDay, allowanceDayInt)
+                                            Integer.TryParse(allowanceHour, allowanceHourInt)
+                                            Integer.TryParse(allowanceMinute, allowanceMinuteInt)
 
                                             ' Days back to the last reset weekday. With a reset on
                                             ' weekday 1 at 09:00, a Wednesday (3) gives 2, which
                                             ' is Monday 09:00. On Monday at 08:00 it gives 0, then
                                             ' 7, because today's reset is still ahead.
-                                            Dim diffInDays As Integer = (7 + Now.DayOfWeek - allowanceHourWeekday) Mod 7
+                                            Dim diffInDays As Integer = (7 + Now.DayOfWeek - allowanceDayInt) Mod 7
                                             If diffInDays = 0 Then
-                                                If New DateTime(Now.Year, Now.Month, Now.Day, allowanceHourHour, allowanceHourMinute, 0) > Now Then
+                                                If New DateTime(Now.Year, Now.Month, Now.Day, allowanceHourInt, allowanceMinuteInt, 0) > Now Then
                                                     diffInDays = 7
                                                 End If
                                             End If
 
                                             startCounting = Now.AddDays(-diffInDays).Date
-                                            startCounting = startCounting.AddHours(allowanceHourHour)
-                                            startCounting = startCounting.AddMinutes(allowanceHourMinute)
+                                            startCounting = startCounting.AddHours(allowanceHourInt)
+                                            startCounting = startCounting.AddMinutes(allowanceMinuteInt)
                                             If startCounting < startTime Then
                                                 startCounting = startTime
                                             End If
@@ -587,18 +587,18 @@ Module CTMsgHostChromeModule
                                         Dim resetAfterHour As String = paramsList(4)
                                         Dim resetAfterMinute As String = paramsList(5)
 
-                                        Dim unlockXFor As Integer = 0
-                                        Dim forEveryX As Integer = 0
-                                        Integer.TryParse(unlockForEveryX, unlockXFor)
-                                        Integer.TryParse(unlockForEveryXAmount, forEveryX)
+                                        Dim unlockForEveryXInt As Integer = 0
+                                        Dim unlockForEveryXAmountInt As Integer = 0
+                                        Integer.TryParse(unlockForEveryX, unlockForEveryXInt)
+                                        Integer.TryParse(unlockForEveryXAmount, unlockForEveryXAmountInt)
 
                                         If resetAfter = "day" Then
-                                            Dim resetAfterHour2 As Integer = 0
-                                            Dim resetAfterMinute2 As Integer = 0
-                                            Integer.TryParse(resetAfterHour, resetAfterHour2)
-                                            Integer.TryParse(resetAfterMinute, resetAfterMinute2)
+                                            Dim resetAfterHourInt As Integer = 0
+                                            Dim resetAfterMinuteInt As Integer = 0
+                                            Integer.TryParse(resetAfterHour, resetAfterHourInt)
+                                            Integer.TryParse(resetAfterMinute, resetAfterMinuteInt)
 
-                                            startCounting = New DateTime(Now.Year, Now.Month, Now.Day, resetAfterHour2, resetAfterMinute2, 0)
+                                            startCounting = New DateTime(Now.Year, Now.Month, Now.Day, resetAfterHourInt, resetAfterMinuteInt, 0)
                                             If startCounting > Now Then
                                                 startCounting = startCounting.AddDays(-1)
                                             End If
@@ -607,23 +607,23 @@ Module CTMsgHostChromeModule
                                             End If
                                             stopCounting = Now
                                         ElseIf resetAfter = "week" Then
-                                            Dim resetAfterHourWeekday As Integer = 0
-                                            Dim resetAfterHourHour As Integer = 0
-                                            Dim resetAfterHourMinute As Integer = 0
-                                            Integer.TryParse(resetAfterDay, resetAfterHourWeekday)
-                                            Integer.TryParse(resetAfterHour, resetAfterHourHour)
-                                            Integer.TryParse(resetAfterMinute, resetAfterHourMinute)
+                                            Dim resetAfterDayInt As Integer = 0
+                                            Dim resetAfterHourInt As Integer = 0
+                                            Dim resetAfterMinuteInt As Integer = 0
+                                            Integer.TryParse(resetAfterDay, resetAfterDayInt)
+                                            Integer.TryParse(resetAfterHour, resetAfterHourInt)
+                                            Integer.TryParse(resetAfterMinute, resetAfterMinuteInt)
 
-                                            Dim diffInDays As Integer = (7 + Now.DayOfWeek - resetAfterHourWeekday) Mod 7
+                                            Dim diffInDays As Integer = (7 + Now.DayOfWeek - resetAfterDayInt) Mod 7
                                             If diffInDays = 0 Then
-                                                If New DateTime(Now.Year, Now.Month, Now.Day, resetAfterHourHour, resetAfterHourMinute, 0) > Now Then
+                                                If New DateTime(Now.Year, Now.Month, Now.Day, resetAfterHourInt, resetAfterMinuteInt, 0) > Now Then
                                                     diffInDays = 7
                                                 End If
                                             End If
 
                                             startCounting = Now.AddDays(-diffInDays).Date
-                                            startCounting = startCounting.AddHours(resetAfterHourHour)
-                                            startCounting = startCounting.AddMinutes(resetAfterHourMinute)
+                                            startCounting = startCounting.AddHours(resetAfterHourInt)
+                                            startCounting = startCounting.AddMinutes(resetAfterMinuteInt)
                                             If startCounting < startTime Then
                                                 startCounting = startTime
                                             End If
@@ -650,8 +650,8 @@ Module CTMsgHostChromeModule
                                         ' s spent on the block: floor(3700 / 1800) = 2 rewards,
                                         ' 1,200 s earned, 900 s left, rounded up to 15 minutes of
                                         ' break.
-                                        Dim tempCalculation = Math.Floor((Math.Max(0, timeSpentOnUnlock - timeSpentOnBlock) / (unlockXFor * 60)))
-                                        Dim allowedSeconds As Integer = Convert.ToInt32(tempCalculation * forEveryX * 60)
+                                        Dim rewardsEarned = Math.Floor((Math.Max(0, timeSpentOnUnlock - timeSpentOnBlock) / (unlockForEveryXInt * 60)))
+                                        Dim allowedSeconds As Integer = Convert.ToInt32(rewardsEarned * unlockForEveryXAmountInt * 60)
 
                                         If allowedSeconds - timeSpentOnBlock > 0 Then
                                             minutesAllowed = allowedSeconds - timeSpentOnBlock
@@ -663,7 +663,7 @@ Module CTMsgHostChromeModule
                                             ' rewards, -(1800 - 1000) = -800 s, which is -14
                                             ' minutes. The sign is dropped when sent, giving work
                                             ' with 14.
-                                            minutesAllowed = -(tempCalculation * ((unlockXFor * 60) + (forEveryX * 60)) + (unlockXFor * 60) - timeSpentOnUnlock)
+                                            minutesAllowed = -(rewardsEarned * ((unlockForEveryXInt * 60) + (unlockForEveryXAmountInt * 60)) + (unlockForEveryXInt * 60) - timeSpentOnUnlock)
                                             minutesAllowed = Convert.ToInt32(Math.Floor(minutesAllowed / 60))
                                         End If
 
@@ -752,14 +752,14 @@ Module CTMsgHostChromeModule
                                             Dim strictMinute As String = paramsList(8)
                                             Dim strictSecond As String = paramsList(9)
 
-                                            Dim unlockForMinutesInt As Integer = 0
+                                            Dim minUnlockInt As Integer = 0
                                             Dim strictYearInt As Integer = 0
                                             Dim strictMonthInt As Integer = 0
                                             Dim strictDayInt As Integer = 0
                                             Dim strictHourInt As Integer = 0
                                             Dim strictMinuteInt As Integer = 0
                                             Dim strictSecondInt As Integer = 0
-                                            Integer.TryParse(minUnlock, unlockForMinutesInt)
+                                            Integer.TryParse(minUnlock, minUnlockInt)
                                             Integer.TryParse(strictYear, strictYearInt)
                                             Integer.TryParse(strictMonth, strictMonthInt)
                                             Integer.TryParse(strictDay, strictDayInt)
@@ -771,7 +771,7 @@ Module CTMsgHostChromeModule
                                             Dim dateSet As DateTime = New DateTime(strictYearInt, strictMonthInt, strictDayInt, strictHourInt, strictMinuteInt, strictSecondInt, 0)
                                             ' Example: an end of 14:30:20 and a length of 10 give
                                             ' an unlock from 14:20:20 up to 14:30:20.
-                                            Dim dateSetMinusDuration As DateTime = dateSet.AddMinutes(-unlockForMinutesInt)
+                                            Dim dateSetMinusDuration As DateTime = dateSet.AddMinutes(-minUnlockInt)
 
                                             If DateTime.Compare(dateSetMinusDuration, timeNow) <= 0 AndAlso DateTime.Compare(timeNow, dateSet) < 0 Then
                                                 magicSeconds.Add(strictSecondInt)
@@ -818,12 +818,12 @@ Module CTMsgHostChromeModule
                                             End If
                                             stopCounting = Now
                                         ElseIf sessionsResetAfter = "day" Then
-                                            Dim sessionsResetAfterHour2 As Integer = 0
-                                            Dim sessionsResetAfterMinute2 As Integer = 0
-                                            Integer.TryParse(sessionsResetAfterHour, sessionsResetAfterHour2)
-                                            Integer.TryParse(sessionsResetAfterMinute, sessionsResetAfterMinute2)
+                                            Dim sessionsResetAfterHourInt As Integer = 0
+                                            Dim sessionsResetAfterMinuteInt As Integer = 0
+                                            Integer.TryParse(sessionsResetAfterHour, sessionsResetAfterHourInt)
+                                            Integer.TryParse(sessionsResetAfterMinute, sessionsResetAfterMinuteInt)
 
-                                            startCounting = New DateTime(Now.Year, Now.Month, Now.Day, sessionsResetAfterHour2, sessionsResetAfterMinute2, 0)
+                                            startCounting = New DateTime(Now.Year, Now.Month, Now.Day, sessionsResetAfterHourInt, sessionsResetAfterMinuteInt, 0)
                                             If startCounting > Now Then
                                                 startCounting = startCounting.AddDays(-1)
                                             End If
