@@ -411,8 +411,8 @@ Module CTMsgHostChromeModule
                                     pomodoroStart = New DateTime(Int32.Parse(Tools.Split(Block.Value.PomodoroTime, ",")(0)), Int32.Parse(Tools.Split(Block.Value.PomodoroTime, ",")(1)), Int32.Parse(Tools.Split(Block.Value.PomodoroTime, ",")(2)), Int32.Parse(Tools.Split(Block.Value.PomodoroTime, ",")(3)), Int32.Parse(Tools.Split(Block.Value.PomodoroTime, ",")(4)), 0)
                                 End If
 
-                                Dim strictChangeUrl = Nothing
-                                Dim strictChangeApps = Nothing
+                                Dim randomTextLock As String = Nothing
+                                Dim delayLock As String = Nothing
                                 Dim strictChangeAllowanceOrSessions As Boolean = False
 
                                 'check if it needs to be active
@@ -694,7 +694,7 @@ Module CTMsgHostChromeModule
                                         ' Any randomText period replaces the block's lock with the
                                         ' period string itself, whether or not an unlock is
                                         ' running.
-                                        strictChangeUrl = period
+                                        randomTextLock = period
 
                                         If breakType = "break" Then
                                             Dim strictYear As String = paramsList(4)
@@ -742,7 +742,7 @@ Module CTMsgHostChromeModule
 
                                         ' A delay period also replaces the lock, even when no
                                         ' unlock is running.
-                                        strictChangeApps = period
+                                        delayLock = period
 
                                         If breakType = "delay" Then
                                             Dim strictYear As String = paramsList(4)
@@ -998,12 +998,12 @@ Module CTMsgHostChromeModule
                                     ' Precedence is a randomText lock, then a delay lock, then
                                     ' "break-usage" for a running allowance or sessions. Each one
                                     ' clears the password and text length set above.
-                                    If strictChangeUrl <> Nothing Then
-                                        extractedBlock.Lock = strictChangeUrl
+                                    If randomTextLock <> Nothing Then
+                                        extractedBlock.Lock = randomTextLock
                                         extractedBlock.RandomTextLength = ""
                                         extractedBlock.Password = ""
-                                    ElseIf strictChangeApps <> Nothing Then
-                                        extractedBlock.Lock = strictChangeApps
+                                    ElseIf delayLock <> Nothing Then
+                                        extractedBlock.Lock = delayLock
                                         extractedBlock.RandomTextLength = ""
                                         extractedBlock.Password = ""
                                     ElseIf strictChangeAllowanceOrSessions Then
