@@ -271,7 +271,7 @@ Module CTMsgHostChromeModule
 
         Try
             If File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData) + "\Microsoft\Windows\Parental Controls\settings\settings.bin") Then
-                Dim content = Nothing
+                Dim content As String
                 Try
                     ' NUL characters are stripped before parsing. An unreadable file falls back to
                     ' "{}", where the missing ChildAccounts entry makes the indexer throw and
@@ -281,7 +281,7 @@ Module CTMsgHostChromeModule
                     content = "{}"
                 End Try
 
-                Dim settingsBin As Newtonsoft.Json.Linq.JObject = JsonConvert.DeserializeObject(Of Newtonsoft.Json.Linq.JObject)(content)
+                Dim settingsBin As JObject = JsonConvert.DeserializeObject(Of JObject)(content)
                 Dim sid = UserPrincipal.Current.Sid.ToString()
                 ' All three flags must be true for the current user's SID.
                 If CBool(settingsBin("ChildAccounts")(sid)("IsManagedUser")) AndAlso CBool(settingsBin("ChildAccounts")(sid)("Enabled")) AndAlso CBool(settingsBin("ChildAccounts")(sid)("ActivityReportingEnabled")) Then
