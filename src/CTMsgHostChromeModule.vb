@@ -918,10 +918,10 @@ Module CTMsgHostChromeModule
                                             If timeSinceBreakStartPercent >= minutesWorkToPercent Then
                                                 allowanceInEffect = True
                                                 extractedBlock.PomodoroPeriodState = "break"
-                                                extractedBlock.PomodoroPeriodRemaining = (pomodoroTime - Convert.ToInt32(Math.Floor(minutesSinceBreakStart Mod pomodoroTime))).ToString()
+                                                extractedBlock.PomodoroPeriodRemaining = (pomodoroTime - (minutesSinceBreakStart Mod pomodoroTime)).ToString()
                                             Else
                                                 extractedBlock.PomodoroPeriodState = "work"
-                                                extractedBlock.PomodoroPeriodRemaining = (pomodoroTime - breakTime - Convert.ToInt32(Math.Floor(minutesSinceBreakStart Mod pomodoroTime))).ToString()
+                                                extractedBlock.PomodoroPeriodRemaining = (pomodoroTime - breakTime - (minutesSinceBreakStart Mod pomodoroTime)).ToString()
                                             End If
                                         ElseIf period <> "none" Then
                                             ' A single number is an allowance in minutes. Parse
