@@ -48,9 +48,9 @@ Module CTMsgHostChromeModule
         SetBrowserString()
         SendDataToBrowser()
         StartTimers()
-        ' Read never returns Nothing, so this loop only ends through EndGracefully, whose End
-        ' stops the process.
-        Do While InlineAssignHelper(input, Read()) IsNot Nothing
+        ' The loop only ends through EndGracefully, whose End stops the process.
+        Do
+            input = Read()
             Try
                 ' An empty string means standard input gave no bytes, so the browser has closed
                 ' the pipe.
@@ -1600,7 +1600,9 @@ Module CTMsgHostChromeModule
                 ' read starts at the next message's length.
                 Dim messageBytes As Byte() = New Byte(length - 1) {}
                 Dim total As Integer = 0
-                Do While total < length AndAlso InlineAssignHelper(bytesRead, stdin.Read(messageBytes, total, length - total)) > 0
+                Do While total < length
+                    bytesRead = stdin.Read(messageBytes, total, length - total)
+                    If bytesRead = 0 Then Exit Do
                     total += bytesRead
                 Loop
                 ' Ensure our string is within a tolerable range.
@@ -1691,14 +1693,6 @@ Module CTMsgHostChromeModule
         sb.Append("\"c, backslashes * 2)
         sb.Append(""""c)
         Return sb.ToString()
-    End Function
-
-    ''' <summary>
-    ''' Assigns and returns the value, so Main can read and test in one While condition.
-    ''' </summary>
-    Private Function InlineAssignHelper(Of T)(ByRef target As T, value As T) As T
-        target = value
-        Return value
     End Function
 
     ''' <summary>
