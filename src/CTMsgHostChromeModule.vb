@@ -29,7 +29,7 @@ Module CTMsgHostChromeModule
     ''' Seconds of the minute at which a timed unlock begins or ends. UpdateBrowserString rebuilds
     ''' the list whenever the clock reaches one of them.
     ''' </summary>
-    Private magicSeconds As New List(Of Integer)
+    Private rebuildSeconds As New List(Of Integer)
     ''' <summary>
     ''' -1 never equals a minute, so the first qualifying tick rebuilds.
     ''' </summary>
@@ -200,7 +200,7 @@ Module CTMsgHostChromeModule
     Private Sub StartTimers()
         Try
             ' A one-second tick lets UpdateBrowserString react within a second to settings changes
-            ' and to magicSeconds. Heavier work inside is gated by the minute.
+            ' and to rebuildSeconds. Heavier work inside is gated by the minute.
             updateBrowserStringTimer.Interval = 1000
             updateBrowserStringTimer.AutoReset = True
             ' Elapsed runs on a thread-pool thread, alongside the read loop in Main that fills the
@@ -358,10 +358,10 @@ Module CTMsgHostChromeModule
 
             ' AndAlso binds tighter than OrElse. The list is rebuilt when the minute changed and
             ' at least 3 seconds of it have passed, or the settings file changed, or the current
-            ' second is in magicSeconds. lastSettingsWriteTime starts at DateTime.MinValue, so the
+            ' second is in rebuildSeconds. lastSettingsWriteTime starts at DateTime.MinValue, so the
             ' first tick always rebuilds. Example: for an unlock ending at 14:30:20 the rebuild
             ' happens at 14:30:20 rather than 14:31:03.
-            If Now.Minute <> lastBrowserStringUpdateMinute AndAlso Now.Second >= 3 OrElse DateTime.Compare(settingsLastWriteTime, lastSettingsWriteTime) <> 0 OrElse magicSeconds.Contains(Now.Second) Then
+            If Now.Minute <> lastBrowserStringUpdateMinute AndAlso Now.Second >= 3 OrElse DateTime.Compare(settingsLastWriteTime, lastSettingsWriteTime) <> 0 OrElse rebuildSeconds.Contains(Now.Second) Then
                 lastBrowserStringUpdateMinute = Now.Minute
                 lastSettingsWriteTime = settingsLastWriteTime
                 LoadSettings()
@@ -377,7 +377,7 @@ Module CTMsgHostChromeModule
         Try
             Dim BLI As New BlockListInfo
             ' Rebuilt from scratch each time, so only current unlock timings remain.
-            magicSeconds = New List(Of Integer)
+            rebuildSeconds = New List(Of Integer)
             If appSettings IsNot Nothing Then
                 For Each Block As KeyValuePair(Of String, Block) In appSettings.Blocks
                     ' Frozen Turkey blocks are left out of the list altogether. Every other block
@@ -721,10 +721,10 @@ Module CTMsgHostChromeModule
                                             ' The end second is recorded whether or not the unlock
                                             ' is still running, so the list is rebuilt at that
                                             ' second every minute.
-                                            magicSeconds.Add(randomTextSecond)
+                                            rebuildSeconds.Add(randomTextSecond)
                                             If DateTime.Compare(Now, randomTextEnd) < 0 Then
                                                 allowanceInEffect = True
-                                                magicSeconds.Add(randomTextSecond)
+                                                rebuildSeconds.Add(randomTextSecond)
                                                 extractedBlock.Allowance = unlockForEveryXAmount
                                                 extractedBlock.AllowanceRemaining = Convert.ToInt32((randomTextEnd - Now).TotalSeconds).ToString()
                                             End If
@@ -774,7 +774,7 @@ Module CTMsgHostChromeModule
                                             Dim dateSetMinusDuration As DateTime = dateSet.AddMinutes(-minUnlockInt)
 
                                             If DateTime.Compare(dateSetMinusDuration, timeNow) <= 0 AndAlso DateTime.Compare(timeNow, dateSet) < 0 Then
-                                                magicSeconds.Add(strictSecondInt)
+                                                rebuildSeconds.Add(strictSecondInt)
                                                 allowanceInEffect = True
                                                 extractedBlock.Allowance = minUnlock
                                                 extractedBlock.AllowanceRemaining = Convert.ToInt32((dateSet - Now).TotalSeconds).ToString()
@@ -782,7 +782,7 @@ Module CTMsgHostChromeModule
                                                 ' Outside the window the start second is recorded
                                                 ' instead, so a rebuild happens at the moment the
                                                 ' unlock opens.
-                                                magicSeconds.Add(dateSetMinusDuration.Second)
+                                                rebuildSeconds.Add(dateSetMinusDuration.Second)
                                             End If
                                         End If
                                     ElseIf period.StartsWith("sessions,") Then
