@@ -982,14 +982,14 @@ Module CTMsgHostChromeModule
                                         ' Passwords are sent as "SHA256-" followed by the
                                         ' lowercase hex digest. A null password throws, and the
                                         ' catch sends no blocks.
-                                        extractedBlock.Password = "SHA256-" + EncryptString(Block.Value.Password)
+                                        extractedBlock.Password = "SHA256-" + HashString(Block.Value.Password)
                                     ElseIf Block.Value.Lock = "spassword" Then
                                         ' Strict password mode, or "newwebs" in its list, replaces
                                         ' the global password with "no-block-changes".
                                         If appSettings.Settings.PasswordStrict = "true" OrElse Tools.Split(appSettings.Settings.PasswordStrict, ",").Contains("newwebs") Then
                                             extractedBlock.Lock = "no-block-changes"
                                         Else
-                                            extractedBlock.Password = "SHA256-" + EncryptString(appSettings.Settings.Password)
+                                            extractedBlock.Password = "SHA256-" + HashString(appSettings.Settings.Password)
                                         End If
                                     ElseIf Block.Value.Lock = "randomText" Then
                                         extractedBlock.RandomTextLength = Block.Value.RandomTextLength
@@ -1053,16 +1053,14 @@ Module CTMsgHostChromeModule
     ''' <summary>
     ''' Returns the SHA-256 of the UTF-8 bytes as 64 lowercase hex characters. It is a one-way hash.
     ''' </summary>
-    Public Function EncryptString(input As String) As String
+    Public Function HashString(input As String) As String
         Using sha256Hash As SHA256 = SHA256.Create()
             ' Convert the input string to bytes and compute the hash
             Dim inputBytes As Byte() = System.Text.Encoding.UTF8.GetBytes(input)
             Dim hashBytes As Byte() = sha256Hash.ComputeHash(inputBytes)
 
             ' Convert the hash bytes to a hexadecimal string
-            Dim hashString As String = BitConverter.ToString(hashBytes).Replace("-", "").ToLowerInvariant()
-
-            Return hashString
+            Return BitConverter.ToString(hashBytes).Replace("-", "").ToLowerInvariant()
         End Using
     End Function
 
